@@ -173,7 +173,7 @@ Public Class UserInterface
         If SSClient.TestPipe = False Then
             'We couldn't connect, so we should reset the list of shutdowns and remove all commandbutton functionality
             NotifyIcon1.Text = "Connecting to service..."
-            lst_Shutdowns.DataSource = ""
+            lst_Shutdowns.DataSource = Nothing
             txt_NextShutdownForm.Text = "Connecting to service..."
             txt_NextShutdown.Text = "Connecting to service..."
             btn_AddCustomShutdownTime.Enabled = False

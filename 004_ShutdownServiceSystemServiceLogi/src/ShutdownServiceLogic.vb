@@ -111,7 +111,7 @@ Public Class ShutdownServiceLogic
                         MessageToWrite.MessageType = StreamObject.MessageType.ReturnMessage
                         If ShutdownClass.AllowCancelShutdown Then
                             ShutdownClass.CancelNextShutdown()
-                            MessageToWrite.Message = "Request Complete"
+                            MessageToWrite.Message = "SUCCESS"
                         Else
                             MessageToWrite.Message = "Request Denied"
                         End If
@@ -219,8 +219,8 @@ Public Class ShutdownServiceLogic
         End Try
 
         'Check the WakeSourceText attribute. Since if the user wakes the system then the wake time would likely be after our desired wake time
-        Dim WakeTime As String = (From e As XmlElement In (XmlDocumentObject.DocumentElement.Item("EventData").ChildNodes) Where e.Attributes.Item("Name").Value = "WakeTime" Select e).First.InnerText
-        Dim WakeSourceText As String = (From e As XmlElement In (XmlDocumentObject.DocumentElement.Item("EventData").ChildNodes) Where e.Attributes.Item("Name").Value = "WakeSourceText" Select e).First.InnerText
+        Dim WakeTime As String = (From e As XmlElement In (XmlDocumentObject.DocumentElement.Item("EventData").ChildNodes) Where e.Attributes("Name").Value = "WakeTime" Select e).First.InnerText
+        Dim WakeSourceText As String = (From e As XmlElement In (XmlDocumentObject.DocumentElement.Item("EventData").ChildNodes) Where e.Attributes("Name").Value = "WakeSourceText" Select e).First.InnerText
 
         Dim TestTime As Date
         Date.TryParse(WakeTime, TestTime)
