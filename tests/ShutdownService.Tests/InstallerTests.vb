@@ -30,6 +30,17 @@ Public Class InstallerTests
         Assert.False(File.Exists(LockFile))
     End Sub
 
+    <Fact>
+    Public Sub InstallingTheTrayProgramEndsTheRunningOne()
+        Dim Running As String = Path.Combine(Path.GetTempPath, "ShutdownControl")
+        File.Copy("/bin/sleep", Running, True)
+        Dim Tray As Diagnostics.Process = Diagnostics.Process.Start(Running, "60")
+
+        RunInstallUtil(GetType(ShutdownControl.Installer1).Assembly.Location)
+
+        Assert.True(Tray.WaitForExit(1000))
+    End Sub
+
     ''' <summary>
     ''' The install host runs as its own process, as it does from README's commands.
     ''' </summary>
