@@ -73,12 +73,13 @@ Namespace ShutdownService
         End Sub
 
         ''' <summary>
-        ''' Removes the shutdowns whose minute has passed, from memory and from the file.
+        ''' Removes the shutdowns whose minute has passed, from memory and from the file, both against the same minute.
         ''' </summary>
         Public Sub CleanupOldShutdowns()
             SyncLock ScheduleLock
-                AllShutdowns.RemoveAll(Function(s) s.NextRunDateTime < CurrentMinute())
-                UpdateXMLFile(Sub(List) List.Elements("Shutdown").Where(Function(s) CDate(s) < CurrentMinute()).Remove())
+                Dim Cutoff As DateTime = CurrentMinute()
+                AllShutdowns.RemoveAll(Function(s) s.NextRunDateTime < Cutoff)
+                UpdateXMLFile(Sub(List) List.Elements("Shutdown").Where(Function(s) CDate(s) < Cutoff).Remove())
             End SyncLock
         End Sub
 
