@@ -33,6 +33,8 @@ Namespace Eventing.Reader
     End Class
 
     Public Class EventLogReader
+        Implements IDisposable
+
         Private ReadOnly Events As New Queue(Of EventRecord)
 
         Public Sub New(ByVal EventQuery As EventLogQuery)
@@ -54,6 +56,10 @@ Namespace Eventing.Reader
         Public Function ReadEvent() As EventRecord
             Return If(Events.Count = 0, Nothing, Events.Dequeue)
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Events.Clear()
+        End Sub
     End Class
 
 End Namespace

@@ -17,11 +17,12 @@ Public Class AddShutdown
         dt_Time.Format = DateTimePickerFormat.Custom
         dt_Time.CustomFormat = "HH:mm"
         ' Defaults to the first :00 or :30 more than 30 minutes ahead: 10:12 gives 11:00, 10:45
-        ' gives 11:30.
+        ' gives 11:30. The date follows the time, so 23:45 gives 00:30 the next day.
         If DateTime.Now.Minute < 30 Then
             dt_Time.Value = DateTime.Now.AddMinutes(30 - DateTime.Now.Minute + 30)
         Else
             dt_Time.Value = DateTime.Now.AddMinutes(60 - DateTime.Now.Minute + 30)
         End If
+        dt_Date.Value = dt_Time.Value.Date
     End Sub
 End Class

@@ -36,6 +36,7 @@ Public Class UserInterface
                 Dim log As New EventLog(ShutdownSharedSettings.EventLogName, ".", ShutdownSharedSettings.EventLogSource)
                 log.WriteEntry("Shutdown GUI did not find a service with the name 'ShutdownService'. Please check that the service is installed.", EventLogEntryType.Error)
                 Application.Exit()
+                Exit Sub
             End If
 
             'Connect the Windows .Net Named Pipe
@@ -210,7 +211,7 @@ Public Class UserInterface
                 ' For example, with a 17:00 shutdown and a 15000 ms interval, a tick at 16:30:07
                 ' matches (7 <= 15) but one at 16:30:22 does not. Short time strings are compared,
                 ' so the seconds of NextShutdown are ignored.
-                If System.DateTime.Now.Date = NextShutdown.Date And
+                If System.DateTime.Now.Date = NextShutdown.AddMinutes(-30).Date And
                     System.DateTime.Now.ToShortTimeString = NextShutdown.AddMinutes(-30).ToShortTimeString And
                     System.DateTime.Now.Second <= (Timer.Interval / 1000) Then
                     'It is 30 minutes before the scheduled shutdown time, so we need to get the user to cancel if they want to
@@ -219,7 +220,7 @@ Public Class UserInterface
                     NotifyIcon1.ShowBalloonTip(30000)
                 End If
 
-                If System.DateTime.Now.Date = NextShutdown.Date And
+                If System.DateTime.Now.Date = NextShutdown.AddMinutes(-20).Date And
                 System.DateTime.Now.ToShortTimeString = NextShutdown.AddMinutes(-20).ToShortTimeString And
                 System.DateTime.Now.Second <= (Timer.Interval / 1000) Then
                     'It is 20 minutes before the scheduled shutdown time, so we need to get the user to cancel if they want to
@@ -238,7 +239,7 @@ Public Class UserInterface
                     ' balloon does not cover the menu the user needs to cancel.
                     If ContextMenuStrip1.Visible = False Then
                         NotifyIcon1.BalloonTipTitle = "Shutdown at " & NextShutdown.ToShortTimeString
-                        NotifyIcon1.BalloonTipText = "This machine will shutdown in " & (NextShutdown.TimeOfDay - DateTime.Now.TimeOfDay).Minutes & " minutes " & (NextShutdown.TimeOfDay - DateTime.Now.TimeOfDay).Seconds & " seconds. To cancel this shutdown, click this icon and select 'Cancel Next Shutdown'"
+                        NotifyIcon1.BalloonTipText = "This machine will shutdown in " & (NextShutdown - DateTime.Now).Minutes & " minutes " & (NextShutdown - DateTime.Now).Seconds & " seconds. To cancel this shutdown, click this icon and select 'Cancel Next Shutdown'"
                         If ContextMenuStrip1.Visible = False Then NotifyIcon1.ShowBalloonTip(1000)
                     End If
                 Else
@@ -284,6 +285,7 @@ Public Class UserInterface
                 Else
                     If SSClient.Add_Shutdown(CStr(NewShutdown.ChosenDateTime)) = True Then
                         MessageBox.Show("New Shutdown added successfully", "Success!", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        Call ShowNotifyMessage("Shutdown Added", 5000)
                     Else
                         MessageBox.Show("There was an error adding the new shutdown", "Error!", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End If
@@ -291,7 +293,6 @@ Public Class UserInterface
                 ' The list is refreshed after every OK from the dialog, whether or not the add
                 ' succeeded.
                 Call UpdateDisplayedShutdowns()
-                Call ShowNotifyMessage("Shutdown Added", 5000)
             End If
             ' A form shown with ShowDialog is not disposed when it closes, so it is disposed here.
             NewShutdown.Dispose()

@@ -114,6 +114,7 @@ Public Class ProjectInstaller
             ' or not the service has stopped.
             Do While Not (sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Or cnt = 10)
                 Thread.Sleep(1000)
+                sc.Refresh()
                 cnt += 1
             Loop
         End If
@@ -138,12 +139,15 @@ Public Class ProjectInstaller
                         If k.GetValueNames.Contains("DCSettingIndex", StringComparer.OrdinalIgnoreCase) Then
                             Console.WriteLine("DC Setting: " & k.GetValue("DCSettingIndex"))
                         End If
+                        k.Close()
                     Catch ex As Exception
                         Dim log As New EventLog("Application", ".", "ShutdownService")
                         log.WriteEntry("Error during installation writing Wake Timer settings to the registry: " & ex.Message, EventLogEntryType.Error)
                     End Try
                 End If
+                presentationSettingsKey.Close()
             End If
+            currentSchema.Close()
         Next
         powerSchemeKey.Close()
 
@@ -162,6 +166,7 @@ Public Class ProjectInstaller
                     If wakeTimerScheme.GetValue("DCSettingIndex") IsNot Nothing Then
                         wakeTimerScheme.SetValue("DCSettingIndex", 1)
                     End If
+                    wakeTimerScheme.Close()
                 Catch ex As Exception
                     Dim log As New EventLog("Application", ".", "ShutdownService")
                     log.WriteEntry("Error during installation writing Wake Timer settings to the registry: " & ex.Message, EventLogEntryType.Error)

@@ -47,6 +47,7 @@ Public Class ShutdownServiceWrapper
         'ShutdownServiceWrapper
         '
         Me.ServiceName = "ShutdownService"
+        Me.CanShutdown = True
 
     End Sub
 

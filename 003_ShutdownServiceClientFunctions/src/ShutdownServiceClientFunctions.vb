@@ -237,6 +237,7 @@ Public Class ShutdownServiceClientFunctions
         If pipeClient.IsConnected Then
             pipeClient.Close()
         End If
+        m_ConnectionState = False
     End Sub
 
 End Class

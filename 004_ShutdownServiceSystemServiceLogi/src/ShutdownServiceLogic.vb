@@ -50,14 +50,19 @@ Public Class ShutdownServiceLogic
         Dim NewServerThread As New Thread(AddressOf ServerThread)
         NewServerThread.IsBackground = True
 
-        ServerThreads.Add(NewServerThread)
+        SyncLock ServerThreads
+            ServerThreads.Add(NewServerThread)
+        End SyncLock
         NewServerThread.Start()
     End Sub
 
     'Remove the server threads that have finished from our list.
     Private Sub ServerThreadMonitor()
         While True
-            ServerThreads.RemoveAll(Function(x As Thread) ((Not x Is Nothing) And (x.Join(250))))
+            SyncLock ServerThreads
+                ServerThreads.RemoveAll(Function(x As Thread) ((Not x Is Nothing) And (x.Join(0))))
+            End SyncLock
+            Thread.Sleep(250)
         End While
     End Sub
 
@@ -68,7 +73,7 @@ Public Class ShutdownServiceLogic
         Dim PipeSecurity As New PipeSecurity
         PipeSecurity.AddAccessRule(New PipeAccessRule("NT AUTHORITY\LOCAL SERVICE", PipeAccessRights.FullControl, AccessControlType.Allow))
         PipeSecurity.AddAccessRule(New PipeAccessRule("SYSTEM", PipeAccessRights.FullControl, AccessControlType.Allow))
-        PipeSecurity.AddAccessRule(New PipeAccessRule("Users", PipeAccessRights.FullControl, AccessControlType.Allow))
+        PipeSecurity.AddAccessRule(New PipeAccessRule("Users", PipeAccessRights.ReadWrite, AccessControlType.Allow))
         Dim NamedPipeServerObject = New NamedPipeServerStream("DesktopShutdownService", PipeDirection.InOut, 254, System.IO.Pipes.PipeTransmissionMode.Byte, PipeOptions.None, 0, 0, PipeSecurity)
 
         'In this ugly code ball we do the following:
@@ -121,8 +126,12 @@ Public Class ShutdownServiceLogic
                         Dim MessageToWrite As New StreamObject.NamedPipeMessage
                         MessageToWrite.MessageType = StreamObject.MessageType.ReturnMessage
                         If ShutdownClass.AllowAddCustomShutdown Then
-                            ShutdownClass.AddShutdown(Convert.ToDateTime(Message.Arguments.Item(0).ArgumentValue), ShutdownTimeSource.UserEntered, True)
-                            MessageToWrite.Message = "SUCCESS"
+                            Try
+                                ShutdownClass.AddShutdown(Convert.ToDateTime(Message.Arguments.Item(0).ArgumentValue), ShutdownTimeSource.UserEntered, True)
+                                MessageToWrite.Message = "SUCCESS"
+                            Catch
+                                MessageToWrite.Message = "Request Failed"
+                            End Try
                         Else
                             MessageToWrite.Message = "Request Denied"
                         End If
@@ -202,7 +211,7 @@ Public Class ShutdownServiceLogic
 
     End Sub
 
-    'Returns true if the last power wake event happened in the last 360 minutes and was caused by opening the lid.
+    'Returns true if the last power wake event happened in the last 5 minutes and was caused by opening the lid.
     Public Function HasBeenWokenLast5MinsNotByShutdownService() As Boolean
         Dim sQuery As String = "*[System[Provider[@Name = 'Microsoft-Windows-Power-Troubleshooter']]]"
 
@@ -216,6 +225,8 @@ Public Class ShutdownServiceLogic
             XmlDocumentObject.LoadXml(EventLogReaderObject.ReadEvent.ToXml)
         Catch
             Return False
+        Finally
+            EventLogReaderObject.Dispose()
         End Try
 
         'Check the WakeSourceText attribute. Since if the user wakes the system then the wake time would likely be after our desired wake time
@@ -225,7 +236,7 @@ Public Class ShutdownServiceLogic
         Dim TestTime As Date
         Date.TryParse(WakeTime, TestTime)
 
-        If TestTime > Date.Now.AddMinutes(-360) And WakeSourceText.ToLower.Contains("acpi lid") Then
+        If TestTime > Date.Now.AddMinutes(-5) And WakeSourceText.ToLower.Contains("acpi lid") Then
             Return True
         Else
             Return False

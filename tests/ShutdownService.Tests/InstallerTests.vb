@@ -18,7 +18,10 @@ Public Class InstallerTests
             Using Scheme As RegistryKey = Registry.LocalMachine.OpenSubKey(DefaultScheme)
                 Assert.Equal({1, 1}, {Scheme.GetValue("ACSettingIndex"), Scheme.GetValue("DCSettingIndex")})
             End Using
-            Assert.Equal(2, Registry.GetValue("HKEY_LOCAL_MACHINE\" & ServiceKey, "Start", 0))
+            ' The key is closed again: Mono keeps an open key's view, and the uninstall below deletes it.
+            Using Service As RegistryKey = Registry.LocalMachine.OpenSubKey(ServiceKey)
+                Assert.Equal(2, Service.GetValue("Start"))
+            End Using
             Dim Client As New ShutdownServiceClientFunctions
             Assert.Equal("Success", Client.Connect(10, 1000))
             Assert.True(File.Exists(LockFile))

@@ -17,6 +17,7 @@ Public Class ServiceLogicTests
 
         Assert.True(Client.Add_Shutdown(CStr(At(120))))
         Assert.True(Client.Add_Shutdown(CStr(At(60))))
+        Assert.False(Client.Add_Shutdown("not a date"))
         Assert.Equal({At(60), At(120)}, Client.Get_AllShutdowns.Select(Function(s) s.NextRunDateTime))
         Assert.Equal(At(60), Client.Get_NextShutdownTime)
 
@@ -46,6 +47,8 @@ Public Class ServiceLogicTests
         Environment.SetEnvironmentVariable("EVENTLOG_XML_DIR", Events)
         Assert.False(Pipe.Logic.HasBeenWokenLast5MinsNotByShutdownService())
 
+        WriteWakeEvent(Events, "1.xml", DateTime.Now.AddMinutes(-10), "Device -ACPI Lid")
+        Assert.False(Pipe.Logic.HasBeenWokenLast5MinsNotByShutdownService())
         WriteWakeEvent(Events, "1.xml", DateTime.Now.AddMinutes(-1), "Device -ACPI Lid")
         Assert.True(Pipe.Logic.HasBeenWokenLast5MinsNotByShutdownService())
 

@@ -40,4 +40,23 @@ Public Class UserInterfaceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LateInTheEveningTheDefaultTimeIsOnTheNextDay()
+        ' A time zone whose clock now reads 23:xx, where the default time of 00:00 or 00:30 is tomorrow.
+        Dim HoursAhead As Integer = (23 - DateTime.UtcNow.Hour + 36) Mod 24 - 12
+        Dim ZoneBefore As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(HoursAhead > 0, "-", "+") & Math.Abs(HoursAhead))
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Using Dialog As New ShutdownControl.AddShutdown
+                Dialog.Show()
+                Dialog.btn_Ok.PerformClick()
+                Assert.InRange(Dialog.ChosenDateTime, DateTime.Now.AddMinutes(30), DateTime.Now.AddMinutes(60))
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("TZ", ZoneBefore)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
 End Class
