@@ -70,8 +70,8 @@ Public Class ProjectInstaller
     ''' </summary>
     Private Sub ServiceInstaller1_Committed(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles ServiceInstaller1.Committed
 
-        Dim s2 = System.ServiceProcess.ServiceController.GetServices
-        If s2.FirstOrDefault(Function(s) s.ServiceName = "ShutdownService") IsNot Nothing Then
+        Dim AllServices = System.ServiceProcess.ServiceController.GetServices
+        If AllServices.FirstOrDefault(Function(s) s.ServiceName = "ShutdownService") IsNot Nothing Then
             Dim sc As New System.ServiceProcess.ServiceController("ShutdownService")
 
             Try
@@ -102,20 +102,20 @@ Public Class ProjectInstaller
     ''' they are replaced or removed.
     ''' </summary>
     Private Sub ProjectInstaller_BeforeInstall(sender As Object, e As System.Configuration.Install.InstallEventArgs) Handles MyBase.BeforeInstall, MyBase.BeforeUninstall
-        Dim s2 = System.ServiceProcess.ServiceController.GetServices
-        If s2.FirstOrDefault(Function(s) s.ServiceName = "ShutdownService") IsNot Nothing Then
+        Dim AllServices = System.ServiceProcess.ServiceController.GetServices
+        If AllServices.FirstOrDefault(Function(s) s.ServiceName = "ShutdownService") IsNot Nothing Then
             Dim sc As New System.ServiceProcess.ServiceController("ShutdownService")
-            Dim cnt As Integer = 0
+            Dim Counter As Integer = 0
             If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
                 sc.Stop()
             End If
 
             ' Waits at most 10 polls of one second each, about 10 seconds, then carries on whether
             ' or not the service has stopped.
-            Do While Not (sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Or cnt = 10)
+            Do While Not (sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Or Counter = 10)
                 Thread.Sleep(1000)
                 sc.Refresh()
-                cnt += 1
+                Counter += 1
             Loop
         End If
     End Sub
@@ -125,41 +125,41 @@ Public Class ProjectInstaller
         Dim powerSchemeKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\Power\\User\\PowerSchemes")
 
         ' This pass only reports each scheme's current AC and DC values and writes nothing.
-        For Each val In powerSchemeKey.GetSubKeyNames
-            Dim currentSchema As RegistryKey = powerSchemeKey.OpenSubKey(val, False)
-            If currentSchema.GetSubKeyNames.Contains("238C9FA8-0AAD-41ED-83F4-97BE242C8F20", StringComparer.OrdinalIgnoreCase) Then
-                Dim presentationSettingsKey As RegistryKey = currentSchema.OpenSubKey("238C9FA8-0AAD-41ED-83F4-97BE242C8F20")
+        For Each schemeName In powerSchemeKey.GetSubKeyNames
+            Dim currentScheme As RegistryKey = powerSchemeKey.OpenSubKey(schemeName, False)
+            If currentScheme.GetSubKeyNames.Contains("238C9FA8-0AAD-41ED-83F4-97BE242C8F20", StringComparer.OrdinalIgnoreCase) Then
+                Dim sleepSettingsKey As RegistryKey = currentScheme.OpenSubKey("238C9FA8-0AAD-41ED-83F4-97BE242C8F20")
 
-                If presentationSettingsKey.GetSubKeyNames.Contains("BD3b718A-0680-4D9D-8AB2-E1D2B4AC806D", StringComparer.OrdinalIgnoreCase) Then
+                If sleepSettingsKey.GetSubKeyNames.Contains("BD3b718A-0680-4D9D-8AB2-E1D2B4AC806D", StringComparer.OrdinalIgnoreCase) Then
                     Try
-                        Dim k As RegistryKey = presentationSettingsKey.OpenSubKey("BD3b718A-0680-4D9D-8AB2-E1D2B4AC806D", True)
-                        If k.GetValueNames.Contains("ACSettingIndex", StringComparer.OrdinalIgnoreCase) Then
-                            Console.WriteLine("AC Setting: " & k.GetValue("ACSettingIndex"))
+                        Dim wakeTimersKey As RegistryKey = sleepSettingsKey.OpenSubKey("BD3b718A-0680-4D9D-8AB2-E1D2B4AC806D", True)
+                        If wakeTimersKey.GetValueNames.Contains("ACSettingIndex", StringComparer.OrdinalIgnoreCase) Then
+                            Console.WriteLine("AC Setting: " & wakeTimersKey.GetValue("ACSettingIndex"))
                         End If
-                        If k.GetValueNames.Contains("DCSettingIndex", StringComparer.OrdinalIgnoreCase) Then
-                            Console.WriteLine("DC Setting: " & k.GetValue("DCSettingIndex"))
+                        If wakeTimersKey.GetValueNames.Contains("DCSettingIndex", StringComparer.OrdinalIgnoreCase) Then
+                            Console.WriteLine("DC Setting: " & wakeTimersKey.GetValue("DCSettingIndex"))
                         End If
-                        k.Close()
+                        wakeTimersKey.Close()
                     Catch ex As Exception
                         Dim log As New EventLog("Application", ".", "ShutdownService")
                         log.WriteEntry("Error during installation writing Wake Timer settings to the registry: " & ex.Message, EventLogEntryType.Error)
                     End Try
                 End If
-                presentationSettingsKey.Close()
+                sleepSettingsKey.Close()
             End If
-            currentSchema.Close()
+            currentScheme.Close()
         Next
         powerSchemeKey.Close()
 
         ' Writes 1 to enable wake timers in each default scheme. A value is set only where it
         ' already exists, and the whole step is skipped if the key is absent.
-        Dim wakeTimerSchemaKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\Power\\PowerSettings\\238C9FA8-0AAD-41ED-83F4-97BE242C8F20\\BD3B718A-0680-4D9D-8AB2-E1D2B4AC806D\\DefaultPowerSchemeValues")
-        If wakeTimerSchemaKey IsNot Nothing Then
-            For Each val In wakeTimerSchemaKey.GetSubKeyNames
+        Dim wakeTimerSchemesKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\Power\\PowerSettings\\238C9FA8-0AAD-41ED-83F4-97BE242C8F20\\BD3B718A-0680-4D9D-8AB2-E1D2B4AC806D\\DefaultPowerSchemeValues")
+        If wakeTimerSchemesKey IsNot Nothing Then
+            For Each schemeName In wakeTimerSchemesKey.GetSubKeyNames
                 ' Each scheme has its own error handling, so one failure is logged and the
                 ' remaining schemes are still updated.
                 Try
-                    Dim wakeTimerScheme As RegistryKey = wakeTimerSchemaKey.OpenSubKey(val, True)
+                    Dim wakeTimerScheme As RegistryKey = wakeTimerSchemesKey.OpenSubKey(schemeName, True)
                     If wakeTimerScheme.GetValue("ACSettingIndex") IsNot Nothing Then
                         wakeTimerScheme.SetValue("ACSettingIndex", 1)
                     End If
@@ -172,7 +172,7 @@ Public Class ProjectInstaller
                     log.WriteEntry("Error during installation writing Wake Timer settings to the registry: " & ex.Message, EventLogEntryType.Error)
                 End Try
             Next
-            wakeTimerSchemaKey.Close()
+            wakeTimerSchemesKey.Close()
         End If
     End Sub
 
