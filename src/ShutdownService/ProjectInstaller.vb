@@ -75,7 +75,7 @@ Public Class ProjectInstaller
             Dim sc As New System.ServiceProcess.ServiceController("ShutdownService")
 
             Try
-                Dim sysKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\ShutdownService", True)
+                Dim sysKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\services\ShutdownService", True)
 
                 ' A Start value of 2 means automatic start, matching the StartType set above. Any
                 ' failure here is ignored, so the service is still started below.
@@ -122,7 +122,7 @@ Public Class ProjectInstaller
 
     Private Sub ServiceInstaller1_Committing(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles ServiceInstaller1.Committing
 
-        Dim powerSchemeKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\Power\\User\\PowerSchemes")
+        Dim powerSchemeKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Power\User\PowerSchemes")
 
         ' This pass only reports each scheme's current AC and DC values and writes nothing.
         For Each schemeName In powerSchemeKey.GetSubKeyNames
@@ -153,7 +153,7 @@ Public Class ProjectInstaller
 
         ' Writes 1 to enable wake timers in each default scheme. A value is set only where it
         ' already exists, and the whole step is skipped if the key is absent.
-        Dim wakeTimerSchemesKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\Control\\Power\\PowerSettings\\238C9FA8-0AAD-41ED-83F4-97BE242C8F20\\BD3B718A-0680-4D9D-8AB2-E1D2B4AC806D\\DefaultPowerSchemeValues")
+        Dim wakeTimerSchemesKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\Power\PowerSettings\238C9FA8-0AAD-41ED-83F4-97BE242C8F20\BD3B718A-0680-4D9D-8AB2-E1D2B4AC806D\DefaultPowerSchemeValues")
         If wakeTimerSchemesKey IsNot Nothing Then
             For Each schemeName In wakeTimerSchemesKey.GetSubKeyNames
                 ' Each scheme has its own error handling, so one failure is logged and the
