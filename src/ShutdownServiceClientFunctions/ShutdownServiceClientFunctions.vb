@@ -52,7 +52,7 @@ Public Class ShutdownServiceClientFunctions
 
         ' This starts as a plain Exception so the error text has a message even when no attempt
         ' was made.
-        Dim ex2 As New Exception
+        Dim LastError As New Exception
         ' Retries of zero skips the loop and returns the error text with the default Exception
         ' message. A negative value never equals RetryCount, so the loop runs until a connection
         ' succeeds.
@@ -66,7 +66,6 @@ Public Class ShutdownServiceClientFunctions
                 msg.MessageType = StreamObject.MessageType.Handshake
                 msg.Message = "Hello"
                 PipeStream.WriteMessageToStream(msg)
-                msg = Nothing
                 'Connect Successful
                 m_ConnectionState = True
                 Return "Success"
@@ -74,13 +73,13 @@ Public Class ShutdownServiceClientFunctions
                 'Connection Error
                 m_ConnectionState = False
                 RetryCount += 1
-                ex2 = ex
+                LastError = ex
                 ' This 5 second pause also follows the last failed attempt. With the defaults, a
                 ' failed Connect returns only after about 200 ms plus 5000 ms.
                 Thread.Sleep(5000)
             End Try
         End While
-        Return "Error connecting to server " & ex2.Message
+        Return "Error connecting to server " & LastError.Message
     End Function
     Public ReadOnly Property IsThereAnotherConfiguredShutdown As Boolean
         Get
@@ -103,7 +102,6 @@ Public Class ShutdownServiceClientFunctions
             msg.MessageType = StreamObject.MessageType.Shutdown
             msg.Message = "Hello"
             PipeStream.WriteMessageToStream(msg)
-            msg = Nothing
             Return True
         Catch
             Return False
@@ -120,10 +118,8 @@ Public Class ShutdownServiceClientFunctions
         ' Each request is followed by exactly one read, so replies stay paired with requests only
         ' if calls on this pipe are not interleaved.
         PipeStream.WriteMessageToStream(msg)
-        msg = Nothing
 
         'Now try and read return message
-        msg = New StreamObject.NamedPipeMessage
         msg = PipeStream.ReadMessageFromStream()
         ' The result is Nothing when not connected or when no reply is read.
         If msg Is Nothing Then Return Nothing
@@ -131,9 +127,7 @@ Public Class ShutdownServiceClientFunctions
         'Since we are returning an object that contains another object we have to deserialize
         'the string returned by the server.
         'This field contains the serialized list of ConfiguredShutdowns objects.
-        Dim ConfiguredShutdownList As New List(Of ConfiguredShutdowns)
-        ConfiguredShutdownList = PipeStream.DeserializeObject(msg.Message, GetType(List(Of ConfiguredShutdowns)))
-        msg = Nothing
+        Dim ConfiguredShutdownList As List(Of ConfiguredShutdowns) = PipeStream.DeserializeObject(msg.Message, GetType(List(Of ConfiguredShutdowns)))
         Return ConfiguredShutdownList
 
     End Function
@@ -149,10 +143,8 @@ Public Class ShutdownServiceClientFunctions
         msg.MessageType = StreamObject.MessageType.Shutdown
         msg.Message = "Get_NextShutdownTime"
         PipeStream.WriteMessageToStream(msg)
-        msg = Nothing
 
         'Now try and read server response
-        msg = New StreamObject.NamedPipeMessage
         msg = PipeStream.ReadMessageFromStream()
         Dim ReturnValue As Date
         ' The current culture parse only decides whether to parse. The value itself comes from an
@@ -163,7 +155,6 @@ Public Class ShutdownServiceClientFunctions
             ReturnValue = Nothing
         End If
 
-        msg = Nothing
         Return ReturnValue
     End Function
     Public Function Cancel_NextShutdown() As Boolean
@@ -174,10 +165,8 @@ Public Class ShutdownServiceClientFunctions
         msg.MessageType = StreamObject.MessageType.Shutdown
         msg.Message = "Cancel_NextShutdown"
         PipeStream.WriteMessageToStream(msg)
-        msg = Nothing
 
         'Now try and read server response
-        msg = New StreamObject.NamedPipeMessage
         msg = PipeStream.ReadMessageFromStream()
         ' Only the exact text "SUCCESS" counts; any other reply gives False.
         If msg.Message = "SUCCESS" Then
@@ -194,17 +183,14 @@ Public Class ShutdownServiceClientFunctions
         msg.MessageType = StreamObject.MessageType.Shutdown
         msg.Message = "Get_Settings"
         PipeStream.WriteMessageToStream(msg)
-        msg = Nothing
 
         'Now try and read server response
-        msg = New StreamObject.NamedPipeMessage
         msg = PipeStream.ReadMessageFromStream()
         ' First throws if the reply lacks this argument, and CBool throws if the value is not a
         ' Boolean string.
         m_AllowAddCustomShutdown = CBool((From arg In msg.Arguments Where arg.ArgumentName = "AllowAddCustomShutdown").First.ArgumentValue)
         m_AllowCancelShutdown = CBool((From arg In msg.Arguments Where arg.ArgumentName = "AllowCancelShutdown").First.ArgumentValue)
         m_NotifyOnAppStart = CBool((From arg In msg.Arguments Where arg.ArgumentName = "NotifyOnAppStart").First.ArgumentValue)
-        msg = Nothing
     End Sub
     Public Function Add_Shutdown(ByVal ShutdownDateTime As String) As Boolean
         'First send shutdown date to server to add to configured shutdowns list.
@@ -218,10 +204,8 @@ Public Class ShutdownServiceClientFunctions
         arg.ArgumentValue = ShutdownDateTime
         msg.Arguments.Add(arg)
         PipeStream.WriteMessageToStream(msg)
-        msg = Nothing
 
         'Now try and read server response
-        msg = New StreamObject.NamedPipeMessage
         msg = PipeStream.ReadMessageFromStream()
 
         'And check return values
