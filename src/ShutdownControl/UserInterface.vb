@@ -128,7 +128,6 @@ Public Class UserInterface
                                 MessageBoxIcon.Information)
                 Call ShowNotifyMessage("Shutdown Cancelled", 5000)
             End If
-            DateToRemove = Nothing
         Else
             MessageBox.Show("There are no enabled shutdowns to cancel.",
                             "No Shutdowns",
@@ -155,7 +154,6 @@ Public Class UserInterface
             txt_NextShutdown.Text = "Next shutdown at: " & NextShutdown.ToString("dd/MM/yyyy HH:mm")
             txt_NextShutdownForm.Text = "Next configured shutdown will be at: " & NextShutdown.ToString("dd/MM/yyyy HH:mm")
             NotifyIcon1.Text = "Next configured shutdown will be at: " & NextShutdown.ToString("dd/MM/yyyy HH:mm")
-            NextShutdown = Nothing
         Else
             txt_NextShutdown.Text = "There are no shutdowns configured or enabled."
             txt_NextShutdownForm.Text = "There are no shutdowns configured or enabled."
@@ -240,7 +238,7 @@ Public Class UserInterface
                     If ContextMenuStrip1.Visible = False Then
                         NotifyIcon1.BalloonTipTitle = "Shutdown at " & NextShutdown.ToShortTimeString
                         NotifyIcon1.BalloonTipText = "This machine will shutdown in " & (NextShutdown - DateTime.Now).Minutes & " minutes " & (NextShutdown - DateTime.Now).Seconds & " seconds. To cancel this shutdown, click this icon and select 'Cancel Next Shutdown'"
-                        If ContextMenuStrip1.Visible = False Then NotifyIcon1.ShowBalloonTip(1000)
+                        NotifyIcon1.ShowBalloonTip(1000)
                     End If
                 Else
                     ' The 15 second interval is only restored on the first tick after the
@@ -252,7 +250,6 @@ Public Class UserInterface
                         NotifyIcon1.Visible = True
                     End If
                 End If
-                NextShutdown = Nothing
             End If
 
         Catch
